@@ -76,17 +76,17 @@ Public Class ParamsBox
         If strDefParamTxt <> Nothing Then
             Select Case parParamsType
                 Case EnumFun.ParamsType.URLParams
-                    If strDefUrlParamsTxt <> Nothing AndAlso Right(Trim(strDefParamTxt), 1) <> "&" Then
+                    If strDefUrlParamsTxt <> Nothing AndAlso Right(Trim(strDefUrlParamsTxt), 1) <> "&" Then
                         strDefUrlParamsTxt &= "&"
                     End If
                     strDefUrlParamsTxt &= strDefParamTxt
                 Case EnumFun.ParamsType.MenuParams
-                    If strDefMenuParamsTxt <> Nothing AndAlso Right(Trim(strDefParamTxt), 1) <> "&" Then
+                    If strDefMenuParamsTxt <> Nothing AndAlso Right(Trim(strDefMenuParamsTxt), 1) <> "&" Then
                         strDefMenuParamsTxt &= "&"
                     End If
                     strDefMenuParamsTxt &= strDefParamTxt
                 Case EnumFun.ParamsType.OtherParams
-                    If strDefOtherParamsTxt <> Nothing AndAlso Right(Trim(strDefParamTxt), 1) <> "&" Then
+                    If strDefOtherParamsTxt <> Nothing AndAlso Right(Trim(strDefOtherParamsTxt), 1) <> "&" Then
                         strDefOtherParamsTxt &= "&"
                     End If
                     strDefOtherParamsTxt &= strDefParamTxt
