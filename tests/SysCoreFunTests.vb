@@ -12,6 +12,7 @@ Public Class SysCoreFunTests
         Dim strSite As String = Path.Combine(Path.GetTempPath(), "MyCoreToolsTests" & objNew.Port)
         Directory.CreateDirectory(strSite)
         File.WriteAllText(Path.Combine(strSite, "Web.config"), "<configuration><connectionStrings><add name=""MyDBTools"" connectionString=""Server=127.0.0.1," & objNew.Port & ";User ID=test;Password=test"" /></connectionStrings></configuration>")
+        '如同Mono的ASP.NET主機:網站目錄及其虛擬路徑,並標記為網站,設定才由網站目錄的Web.config讀取
         AppDomain.CurrentDomain.SetData(".appPath", strSite)
         AppDomain.CurrentDomain.SetData(".appVPath", "/")
         AppDomain.CurrentDomain.SetData(".:!MonoAspNetHostedApp!:.", "yes")
