@@ -53,21 +53,25 @@ Public Class SqlServerStub
         Using parClient
             Dim stmNet As NetworkStream = parClient.GetStream()
             Dim intType As Integer
-            Dim bytMsg() As Byte = ReadMessage(stmNet, intType)
-            While bytMsg IsNot Nothing
-                Select Case intType
-                    Case &H12 'PRELOGIN: VERSION 15.0.2000, ENCRYPTION not supported
-                        Reply(stmNet, {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
-                    Case &H10 'LOGIN7
-                        Reply(stmNet, LoginAck())
-                    Case &H1 'SQL batch, after ALL_HEADERS
-                        Dim intSkip As Integer = BitConverter.ToInt32(bytMsg, 0)
-                        Reply(stmNet, RunSql(Encoding.Unicode.GetString(bytMsg, intSkip, bytMsg.Length - intSkip), New Dictionary(Of String, Object), &HFD))
-                    Case &H3 'RPC
-                        Reply(stmNet, RunRpc(bytMsg))
-                End Select
-                bytMsg = ReadMessage(stmNet, intType)
-            End While
+            Try
+                Dim bytMsg() As Byte = ReadMessage(stmNet, intType)
+                While bytMsg IsNot Nothing
+                    Select Case intType
+                        Case &H12 'PRELOGIN: VERSION 15.0.2000, ENCRYPTION not supported
+                            Reply(stmNet, {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 15, 0, 7, &HD0, 0, 0, 2})
+                        Case &H10 'LOGIN7
+                            Reply(stmNet, LoginAck())
+                        Case &H1 'SQL batch, after ALL_HEADERS
+                            Dim intSkip As Integer = BitConverter.ToInt32(bytMsg, 0)
+                            Reply(stmNet, RunSql(Encoding.Unicode.GetString(bytMsg, intSkip, bytMsg.Length - intSkip), New Dictionary(Of String, Object), &HFD))
+                        Case &H3 'RPC
+                            Reply(stmNet, RunRpc(bytMsg))
+                    End Select
+                    bytMsg = ReadMessage(stmNet, intType)
+                End While
+            Catch ex As IOException
+                '用戶端已斷線
+            End Try
         End Using
     End Sub
 
@@ -87,15 +91,11 @@ Public Class SqlServerStub
 
     Private Function ReadAll(ByVal parStream As Stream, ByVal parBuffer() As Byte) As Boolean
         Dim intRead As Integer = 0
-        Try
-            While intRead < parBuffer.Length
-                Dim intCount As Integer = parStream.Read(parBuffer, intRead, parBuffer.Length - intRead)
-                If intCount = 0 Then Return False
-                intRead += intCount
-            End While
-        Catch ex As IOException
-            Return False
-        End Try
+        While intRead < parBuffer.Length
+            Dim intCount As Integer = parStream.Read(parBuffer, intRead, parBuffer.Length - intRead)
+            If intCount = 0 Then Return False
+            intRead += intCount
+        End While
         Return True
     End Function
 
@@ -130,24 +130,25 @@ Public Class SqlServerStub
         Dim strSql As String = Nothing
         Dim dicParams As New Dictionary(Of String, Object)
         Dim intIndex As Integer = 0
-        rdrMsg.ReadBytes(rdrMsg.ReadInt32 - 4)
-        If rdrMsg.ReadUInt16 = &HFFFF Then 'ProcID; 10 is sp_executesql
+        Try
+            rdrMsg.ReadBytes(rdrMsg.ReadInt32 - 4)
+            If rdrMsg.ReadUInt16 <> &HFFFF Then Throw New NotSupportedException("Only sp_executesql is supported.")
+            rdrMsg.ReadUInt16() 'ProcID 10: sp_executesql
             rdrMsg.ReadUInt16()
-        Else
-            Return RunSql(Nothing, Nothing, &HFE, "Only sp_executesql is supported.")
-        End If
-        rdrMsg.ReadUInt16()
-        While rdrMsg.BaseStream.Position < parMsg.Length
-            Dim strName As New String(rdrMsg.ReadChars(rdrMsg.ReadByte))
-            rdrMsg.ReadByte()
-            Dim objValue As Object = ReadValue(rdrMsg)
-            If intIndex = 0 Then
-                strSql = CStr(objValue)
-            ElseIf intIndex > 1 Then
-                dicParams(strName) = objValue
-            End If
-            intIndex += 1
-        End While
+            While rdrMsg.BaseStream.Position < parMsg.Length
+                Dim strName As New String(rdrMsg.ReadChars(rdrMsg.ReadByte))
+                rdrMsg.ReadByte()
+                Dim objValue As Object = ReadValue(rdrMsg)
+                If intIndex = 0 Then
+                    strSql = CStr(objValue)
+                ElseIf intIndex > 1 Then
+                    dicParams(strName) = objValue
+                End If
+                intIndex += 1
+            End While
+        Catch ex As Exception
+            Return RunSql(Nothing, Nothing, &HFE, ex.Message)
+        End Try
         Return RunSql(strSql, dicParams, &HFE)
     End Function
 
