@@ -20,9 +20,12 @@ Public Class SysCoreFun
         Dim intUserNo As Integer
         Dim strMenuID As String
 
-        ' If the session value is not an integer, intUserNo stays 0, and GetMenuSql then adds no
-        ' user filter.
+        ' Without a user number in the session (not logged in, or expired) intUserNo stays 0, which
+        ' GetMenuSql would take as no user filter: such a visitor has no permission.
         Int32.TryParse(MySessionTools.SessionManager.Default_UserSysNo.ToString, intUserNo)
+        If intUserNo = 0 Then
+            Return False
+        End If
         strMenuID = System.Web.HttpContext.Current.Request("MenuID")
 
         Return CheckMenuID(intUserNo, strMenuID, parDataRow)
@@ -36,6 +39,9 @@ Public Class SysCoreFun
         Dim intUserNo As Integer
 
         Int32.TryParse(MySessionTools.SessionManager.Default_UserSysNo.ToString, intUserNo)
+        If intUserNo = 0 Then
+            Return False
+        End If
 
         Return CheckMenuID(intUserNo, parMenuID, parDataRow)
 

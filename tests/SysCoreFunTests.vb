@@ -46,8 +46,9 @@ Public Class SysCoreFunTests
         Assert.Equal("M01", rowMenu("PK_mnuNo"))
         Assert.False(SysCoreFun.CheckMenuID("M03"))
         Assert.True(SysCoreFun.CheckMenuID(3))
-        OpenPage(Nothing, "MenuID=M05")
+        '未登入(Session無使用者編號)時無權限,即使有群組掛靠此選單
+        OpenPage(Nothing, "MenuID=M03")
         Assert.False(SysCoreFun.CheckMenuID())
-        Assert.True(SysCoreFun.CheckMenuID("M03"))
+        Assert.False(SysCoreFun.CheckMenuID("M01"))
     End Sub
 End Class
