@@ -117,11 +117,11 @@ Public Class ParamsBox
             Throw New Exception("索引超出數量。")
         Else
 
-            Dim parKey(objHTParams.Count) As String
+            Dim strKeys(objHTParams.Count) As String
 
-            objHTParams.Keys.CopyTo(parKey, 0)
+            objHTParams.Keys.CopyTo(strKeys, 0)
 
-            Return Item(parKey(parParamIndex).ToString)
+            Return Item(strKeys(parParamIndex))
         End If
     End Function
 
@@ -150,9 +150,9 @@ Public Class ParamsBox
     Public ReadOnly Property Get_Mode() As String
         Get
             Dim mode As String
-            mode = Item("mode").ToString
+            mode = Item("mode")
             If mode = Nothing Then
-                mode = Item("mod").ToString
+                mode = Item("mod")
             End If
             Return mode
         End Get
@@ -160,25 +160,25 @@ Public Class ParamsBox
 
     Public ReadOnly Property Get_ReportName() As String
         Get
-            Return Item("RptName").ToString
+            Return Item("RptName")
         End Get
     End Property
 
     Public ReadOnly Property Get_ReportFlag() As String
         Get
-            Return Item("RptFlag").ToString
+            Return Item("RptFlag")
         End Get
     End Property
 
     Public ReadOnly Property Get_acmCateGrpFlag() As String
         Get
-            Return Item("CateGrpFlag").ToString
+            Return Item("CateGrpFlag")
         End Get
     End Property
 
     Public ReadOnly Property Get_acmBgtKind() As String
         Get
-            Return SetDefValZero(Item("DefBgtKind").ToString)
+            Return SetDefValZero(Item("DefBgtKind"))
         End Get
     End Property
 
@@ -186,27 +186,27 @@ Public Class ParamsBox
     '是否在單位生產後,載入以針對購買起案者單位及總務承辦人為主的人員清單,預設為0(不是)
     Public ReadOnly Property Get_LoadWorkDepFlag() As String
         Get
-            Return SetDefValZero(Item("LoadWorkDepFlag").ToString)
+            Return SetDefValZero(Item("LoadWorkDepFlag"))
         End Get
     End Property
 
     '是否強制指定購買起案者姓名,若不是,則不用
     Public ReadOnly Property Get_EnableWorkUserName() As String
         Get
-            Return SetDefValZero(Item("EnableWorkUserName").ToString)
+            Return SetDefValZero(Item("EnableWorkUserName"))
         End Get
     End Property
 
     Public ReadOnly Property Get_EnableMarkDate() As String
         Get
-            Return SetDefValZero(Item("EnableMarkDate").ToString)
+            Return SetDefValZero(Item("EnableMarkDate"))
         End Get
     End Property
 
     '是否是以單位生產排序清單,預設為0(不是)
     Public ReadOnly Property Get_LoadSortDepFlag() As String
         Get
-            Return SetDefValZero(Item("LoadSortDepFlag").ToString)
+            Return SetDefValZero(Item("LoadSortDepFlag"))
         End Get
     End Property
 
@@ -218,12 +218,12 @@ Public Class ParamsBox
 
     Public ReadOnly Property Get_AllowEditData() As Boolean
         Get
-            Return Item("AllowEdit").ToString.ToMyBoolean
+            Return Item("AllowEdit").ToMyBoolean
         End Get
     End Property
     Public ReadOnly Property Get_AcmKidNum() As String
         Get
-            Return Item("acmKidNum").ToString
+            Return Item("acmKidNum")
         End Get
     End Property
 
