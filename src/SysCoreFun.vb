@@ -22,7 +22,7 @@ Public Class SysCoreFun
 
         ' Without a user number in the session (not logged in, or expired) intUserNo stays 0, which
         ' GetMenuSql would take as no user filter: such a visitor has no permission.
-        Int32.TryParse(MySessionTools.SessionManager.Default_UserSysNo.ToString, intUserNo)
+        Int32.TryParse(MySessionTools.SessionManager.Default_UserSysNo, intUserNo)
         If intUserNo = 0 Then
             Return False
         End If
@@ -38,7 +38,7 @@ Public Class SysCoreFun
 
         Dim intUserNo As Integer
 
-        Int32.TryParse(MySessionTools.SessionManager.Default_UserSysNo.ToString, intUserNo)
+        Int32.TryParse(MySessionTools.SessionManager.Default_UserSysNo, intUserNo)
         If intUserNo = 0 Then
             Return False
         End If
@@ -170,10 +170,10 @@ Public Class SysCoreFun
         ' Each parameter is added only when GetMenuSql wrote its placeholder; a mismatch leaves an
         ' undeclared or unused parameter.
         If parUserNo <> 0 Then
-            parParams.Add(DBSQLTool.GetSqlParameter("@parUserNo", Val(parUserNo & ""), SqlDbType.Int))
+            parParams.Add(DBSQLTool.GetSqlParameter("@parUserNo", parUserNo, SqlDbType.Int))
         End If
         If parMenuNo <> Nothing Then
-            parParams.Add(DBSQLTool.GetSqlParameter("@parMenuNo", Trim(parMenuNo & "").ToString, SqlDbType.VarChar))
+            parParams.Add(DBSQLTool.GetSqlParameter("@parMenuNo", Trim(parMenuNo & ""), SqlDbType.VarChar))
         End If
 
         Return DBSQLTool.GetDBTable(strSQL, parParams)
@@ -238,7 +238,7 @@ Public Class SysCoreFun
         End If
 
         If parMenuNo <> Nothing Then
-            parParams.Add(DBSQLTool.GetSqlParameter("@parMenuNo", Trim(parMenuNo & "").ToString, SqlDbType.VarChar))
+            parParams.Add(DBSQLTool.GetSqlParameter("@parMenuNo", Trim(parMenuNo & ""), SqlDbType.VarChar))
         End If
 
         Return DBSQLTool.GetDBTable(strSQL, parParams)
